@@ -52,7 +52,9 @@ Public Class Form1
         mdx9a.creaSchermo(800, 600, 32, Me.Handle, True, False, 0, True)
         mdx9a.iniziatutto()
         ' The Load handler never returns, because mainloop runs forever. Show and Focus come first
-        ' so the window is visible and gets key presses.
+        ' so the window is visible and gets key presses. Under Mono, Show in a Load handler maps
+        ' the window only after a Hide.
+        Hide()
         Show()
         Focus()
         Me.mainloop()

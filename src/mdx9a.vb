@@ -55,7 +55,7 @@ Public Module mdx9a
     ' ambient takes its diffuse colour, so that the ambient light lights it.
     Public Function creaMesh(ByVal file As String, ByVal texture As Boolean, ByVal ambiente As Boolean, ByVal cartella As String) As oggX
         Dim ogg As New oggX
-        Dim materiali() As ExtendedMaterial
+        Dim materiali() As ExtendedMaterial = Nothing
         ogg.mesh = Mesh.FromFile(file, MeshFlags.Managed, device, materiali)
         ogg.numX = materiali.Length - 1
         ReDim ogg.mat(ogg.numX), ogg.tex(ogg.numX)

@@ -87,7 +87,6 @@ Public Class Form1
 
         'custom vertex
         Dim vieport As Microsoft.DirectX.Direct3D.Viewport
-        Dim dichiar As Microsoft.DirectX.Direct3D.VertexDeclaration
         Dim contasogg As Integer
 
 

@@ -395,18 +395,12 @@ Namespace Microsoft.DirectX.Direct3D
     End Class
 
     Public Class VertexShader
-        Private codice As GraphicsStream
-
         Public Sub New(ByVal device As Device, ByVal functionCode As GraphicsStream)
-            codice = functionCode
         End Sub
     End Class
 
     Public Class PixelShader
-        Private codice As GraphicsStream
-
         Public Sub New(ByVal device As Device, ByVal functionCode As GraphicsStream)
-            codice = functionCode
         End Sub
     End Class
 
